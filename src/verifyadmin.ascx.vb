@@ -18,7 +18,7 @@ Public Class verifyadmin
                 Mycnn.Open()
             End If
         Catch ex As Exception
-            Me.Page.Response.Redirect("Error.htm")
+            Me.Page.Response.Redirect("error.htm")
         End Try
 
         cmd = New SqlCommand("SELECT * FROM sessions WHERE (sessionid = @sessionid)", Mycnn)

@@ -1,0 +1,45 @@
+CREATE TABLE sessions (
+    sessionid NVARCHAR(100) NOT NULL PRIMARY KEY,
+    login NVARCHAR(50),
+    access NVARCHAR(20)
+);
+
+-- The login page reads AccountAccess by position, rdr.GetValue(35): it must stay the 36th column.
+CREATE TABLE Contacts (
+    username NVARCHAR(50) NOT NULL PRIMARY KEY,
+    Password NVARCHAR(50),
+    AdminAccess BIT,
+    FirstName NVARCHAR(100),
+    MiddleName NVARCHAR(100),
+    LastName NVARCHAR(100),
+    Title NVARCHAR(100),
+    Company NVARCHAR(100),
+    Department NVARCHAR(100),
+    JobTitle NVARCHAR(100),
+    Address1 NVARCHAR(100),
+    Address2 NVARCHAR(100),
+    City NVARCHAR(100),
+    State NVARCHAR(100),
+    PostalCode NVARCHAR(100),
+    Country NVARCHAR(100),
+    Phone NVARCHAR(100),
+    WorkPhone NVARCHAR(100),
+    MobilePhone NVARCHAR(100),
+    Fax NVARCHAR(100),
+    Email NVARCHAR(100),
+    AltEmail NVARCHAR(100),
+    WebSite NVARCHAR(100),
+    CustomerCode NVARCHAR(100),
+    AccountNumber NVARCHAR(100),
+    Region NVARCHAR(100),
+    Territory NVARCHAR(100),
+    Manager NVARCHAR(100),
+    Assistant NVARCHAR(100),
+    AssistantPhone NVARCHAR(100),
+    Birthday NVARCHAR(100),
+    Anniversary NVARCHAR(100),
+    Spouse NVARCHAR(100),
+    PreferredLanguage NVARCHAR(100),
+    Notes NVARCHAR(100),
+    AccountAccess BIT
+);

@@ -1,0 +1,1 @@
+<%@ Application Inherits="obsaTro.Global_asax" %>

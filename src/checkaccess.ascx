@@ -1,0 +1,1 @@
+<%@ Control AutoEventWireup="false" CodeBehind="checkaccess.ascx.vb" Inherits="obsaTro.checkaccess" %>

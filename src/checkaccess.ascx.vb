@@ -1,0 +1,4 @@
+Public Class checkaccess
+    Inherits verifyadmin
+
+End Class

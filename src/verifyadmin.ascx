@@ -1,0 +1,1 @@
+<%@ Control AutoEventWireup="false" CodeBehind="verifyadmin.ascx.vb" Inherits="obsaTro.verifyadmin" %>
