@@ -38,9 +38,6 @@ Public Class SiteTests
 
     Public Const Site = "http://localhost:8080/"
 
-    Public Sub New(fixture As SiteFixture)
-    End Sub
-
     Private Shared Function NewBrowser(cookies As CookieContainer) As HttpClient
         Return New HttpClient(New HttpClientHandler With {.CookieContainer = cookies, .AllowAutoRedirect = False}) With {.BaseAddress = New Uri(Site)}
     End Function
