@@ -2,7 +2,7 @@ Public Class Global_asax
     Inherits System.Web.HttpApplication
 
     Sub Application_Start(ByVal sender As Object, ByVal e As EventArgs)
-        Application.Add("SqlConnection1", New System.Data.SqlClient.SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("SqlConnection1").ConnectionString))
+        Application.Add("SqlConnection1", System.Configuration.ConfigurationManager.ConnectionStrings("SqlConnection1").ConnectionString)
     End Sub
 
 End Class

@@ -29,14 +29,13 @@ Public Class index
                     psword.Text = ""
                     CheckBox1.Checked = False
                 Else
-                    If IsNothing(textbox12cookie) = True Or IsNothing(textbox22cookie) = True Then
+                    If IsNothing(textbox12cookie) = True Then
                         login.Text = ""
                         psword.Text = ""
                         CheckBox1.Checked = False
                     Else
                         login.Text = textbox12cookie.Value
 
-                        psword.Attributes("value") = textbox22cookie.Value
                         psword.TextMode = TextBoxMode.Password
 
                         If humcookie.Value = "Y" Or humcookie.Value = "T" Then
@@ -57,7 +56,7 @@ Public Class index
         str = ""
 
         Dim Mycnn As System.Data.SqlClient.SqlConnection
-        Mycnn = Application.Get("SqlConnection1")
+        Mycnn = New System.Data.SqlClient.SqlConnection(Application.Get("SqlConnection1"))
 
         Dim rdr As SqlDataReader
         Dim cmd As SqlCommand
@@ -129,10 +128,11 @@ Public Class index
                         showmecookie.Secure = Request.IsSecureConnection
                         Response.Cookies.Add(showmecookie)
 
-                        textbox22cookie = New HttpCookie("TextBox22", psword.Text)
+                        ' the password is not kept: clear one that an earlier login left
+                        textbox22cookie = New HttpCookie("TextBox22", "")
                         textbox12cookie = New HttpCookie("TextBox12", login.Text)
 
-                        textbox22cookie.Expires = Now.AddDays(90)
+                        textbox22cookie.Expires = Now.AddDays(-1)
                         textbox12cookie.Expires = Now.AddDays(90)
 
                         textbox22cookie.HttpOnly = True
@@ -165,6 +165,8 @@ Public Class index
                         cmd2.Parameters.AddWithValue("@login", login.Text)
                         cmd2.ExecuteNonQuery()
                     End If
+                Else
+                    str = "noaccess.htm"
                 End If
             End If
 

@@ -11,7 +11,7 @@ Public Class verifyadmin
         Dim cmd As SqlCommand
         Dim Mycnn As System.Data.SqlClient.SqlConnection
 
-        Mycnn = Application.Get("SqlConnection1")
+        Mycnn = New System.Data.SqlClient.SqlConnection(Application.Get("SqlConnection1"))
 
         Try
             If Not (Mycnn.State = ConnectionState.Open) Then

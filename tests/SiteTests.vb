@@ -74,12 +74,13 @@ Public Class SiteTests
         Dim kept = cookies.GetCookies(New Uri(Site))
         Assert.Equal("Y", kept("PWRemember").Value)
         Assert.Equal("admin", kept("TextBox12").Value)
-        Assert.Equal("admin123", kept("TextBox22").Value)
+        Assert.Null(kept("TextBox22"))
         AssertMainShows(browser)
 
         Dim page = browser.GetStringAsync("index.aspx").Result
         Assert.Matches("<input type=""text"" value=""admin"" name=""login""", page)
-        Assert.Matches("name=""psword"" id=""psword"" value=""admin123""", page)
+        Assert.Matches("name=""psword"" id=""psword"" ", page)
+        Assert.DoesNotContain("admin123", page)
         Assert.Matches("name=""CheckBox1"" checked=""checked""", page)
     End Sub
 
@@ -95,6 +96,15 @@ Public Class SiteTests
     End Sub
 
     <Fact>
+    Public Sub AdminsLoggingInAtOnceAllOpenMain()
+        Parallel.For(0, 20, Sub(i)
+                                Dim browser = NewBrowser(New CookieContainer())
+                                Assert.Equal("/Main.aspx", Target(LogIn(browser, "admin", "admin123", False)))
+                                AssertMainShows(browser)
+                            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub RefusedLoginsGiveNoAccess()
         For Each user In {({"admin", "wrong"}), ({"nobody", "admin123"})}
             Dim browser = NewBrowser(New CookieContainer())
@@ -102,7 +112,7 @@ Public Class SiteTests
             Assert.Equal("/noaccess.htm", Target(browser.GetAsync("Main.aspx").Result))
         Next
         Assert.Equal("/noaccess.htm", Target(LogIn(NewBrowser(New CookieContainer()), "blocked", "blocked123", False)))
-        Assert.Equal("/", Target(LogIn(NewBrowser(New CookieContainer()), "user", "user123", False)))
+        Assert.Equal("/noaccess.htm", Target(LogIn(NewBrowser(New CookieContainer()), "user", "user123", False)))
     End Sub
 
     <Fact>
