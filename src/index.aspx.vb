@@ -7,7 +7,6 @@ Public Class index
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim humcookie As HttpCookie
-        Dim textbox22cookie As HttpCookie
         Dim textbox12cookie As HttpCookie
 
         If Me.IsPostBack = False Then
@@ -15,7 +14,6 @@ Public Class index
             '  the textbox blank:
             Dim myCookies As HttpCookieCollection = Request.Cookies
             humcookie = myCookies("PWRemember")
-            textbox22cookie = myCookies("TextBox22")
             textbox12cookie = myCookies("TextBox12")
 
             If IsNothing(humcookie) = True Then
