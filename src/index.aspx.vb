@@ -6,23 +6,23 @@ Public Class index
     Inherits System.Web.UI.Page
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim humcookie As HttpCookie
+        Dim pwremembercookie As HttpCookie
         Dim textbox12cookie As HttpCookie
 
         If Me.IsPostBack = False Then
             ' Retrieve the User Name from the cookie if it exists.  Otherwise, leave 
             '  the textbox blank:
             Dim myCookies As HttpCookieCollection = Request.Cookies
-            humcookie = myCookies("PWRemember")
+            pwremembercookie = myCookies("PWRemember")
             textbox12cookie = myCookies("TextBox12")
 
-            If IsNothing(humcookie) = True Then
+            If IsNothing(pwremembercookie) = True Then
                 login.Text = ""
                 psword.Text = ""
                 CheckBox1.Checked = False
             Else
 
-                If humcookie.Value = "F" Then
+                If pwremembercookie.Value = "F" Then
                     login.Text = ""
                     psword.Text = ""
                     CheckBox1.Checked = False
@@ -36,7 +36,7 @@ Public Class index
 
                         psword.TextMode = TextBoxMode.Password
 
-                        If humcookie.Value = "Y" Or humcookie.Value = "T" Then
+                        If pwremembercookie.Value = "Y" Or pwremembercookie.Value = "T" Then
                             CheckBox1.Checked = True
                         Else
                             CheckBox1.Checked = False
@@ -65,7 +65,7 @@ Public Class index
         Dim textbox22cookie As HttpCookie
         Dim textbox12cookie As HttpCookie
 
-        Dim showmecookie As HttpCookie
+        Dim pwremembercookie As HttpCookie
 
         Dim Dcmd As SqlCommand
 
@@ -119,12 +119,12 @@ Public Class index
                     'remember me
                     If CheckBox1.Checked = True Then
 
-                        showmecookie = New HttpCookie("PWRemember", "Y")
+                        pwremembercookie = New HttpCookie("PWRemember", "Y")
                         'Set the Expiration date.
-                        showmecookie.Expires = Now.AddDays(90)
-                        showmecookie.HttpOnly = True
-                        showmecookie.Secure = Request.IsSecureConnection
-                        Response.Cookies.Add(showmecookie)
+                        pwremembercookie.Expires = Now.AddDays(90)
+                        pwremembercookie.HttpOnly = True
+                        pwremembercookie.Secure = Request.IsSecureConnection
+                        Response.Cookies.Add(pwremembercookie)
 
                         ' the password is not kept: clear one that an earlier login left
                         textbox22cookie = New HttpCookie("TextBox22", "")
@@ -142,12 +142,12 @@ Public Class index
                         Response.Cookies.Add(textbox22cookie)
 
                     Else
-                        showmecookie = New HttpCookie("PWRemember", "F")
+                        pwremembercookie = New HttpCookie("PWRemember", "F")
                         'Set the Expiration date.
-                        showmecookie.Expires = Date.Now.AddDays(-1)
-                        showmecookie.HttpOnly = True
-                        showmecookie.Secure = Request.IsSecureConnection
-                        Response.Cookies.Add(showmecookie)
+                        pwremembercookie.Expires = Date.Now.AddDays(-1)
+                        pwremembercookie.HttpOnly = True
+                        pwremembercookie.Secure = Request.IsSecureConnection
+                        Response.Cookies.Add(pwremembercookie)
                     End If
 
                     ' see if we have a session in table
